@@ -75,7 +75,7 @@ Public Class PMBus_Transport
         Loop
         mUsbHidInUse = True
 
-        txBuf(0) = Usb_Rx_Tx.ReceiveByte
+        txBuf(0) = UsbCommand.receiveByte
         ' 8-bit wire address with the read bit set. For example, &H58 becomes &HB1. The write
         ' form, devAddr * 2, would be &HB0.
         txBuf(1) = devAddr * 2 + 1 'Dev_Addr + RD/WR bit
@@ -122,7 +122,7 @@ Public Class PMBus_Transport
         mUsbHidInUse = True
 
         'Load the packet data
-        txBuf(0) = Usb_Rx_Tx.ReadByte
+        txBuf(0) = UsbCommand.readByte
         ' Write address and command code, then the read address for the repeated start, all in
         ' one request.
         txBuf(1) = devAddr * 2
@@ -171,7 +171,7 @@ Public Class PMBus_Transport
         mUsbHidInUse = True
 
         'Load the packet data
-        txBuf(0) = Usb_Rx_Tx.ReadWord
+        txBuf(0) = UsbCommand.readWord
         txBuf(1) = devAddr * 2
         txBuf(2) = regAddr
         txBuf(3) = devAddr * 2 + 1
@@ -225,7 +225,7 @@ Public Class PMBus_Transport
 
         ' REGULAR BLOCK READ (1-32 byte response)
         If block96 = False Then
-            txBuf(0) = Usb_Rx_Tx.ReadBlock
+            txBuf(0) = UsbCommand.blockRead
             txBuf(1) = devAddr * 2
             txBuf(2) = regAddr
             txBuf(3) = devAddr * 2 + 1
@@ -263,7 +263,7 @@ Public Class PMBus_Transport
             ' BLOCK READ 96 (48-96 byte response)
         Else
             ' Command 1 - Flie Read CNTRL (1byte)
-            transmitBuffer(0) = Usb_Rx_Tx.ReadBlock96
+            transmitBuffer(0) = UsbCommand.blockRead96
             transmitBuffer(1) = devAddr * 2
             transmitBuffer(2) = 2
             transmitBuffer(3) = devAddr * 2 + 1
@@ -302,7 +302,7 @@ Public Class PMBus_Transport
 
             ' Command 2
             dataRxDone = False
-            transmitBuffer(0) = Usb_Rx_Tx.ReadBlock96
+            transmitBuffer(0) = UsbCommand.blockRead96
             transmitBuffer(1) = devAddr * 2
             transmitBuffer(2) = 2
             transmitBuffer(3) = devAddr * 2 + 1
@@ -357,7 +357,7 @@ Public Class PMBus_Transport
         Loop
         mUsbHidInUse = True
 
-        txBuf(0) = Usb_Rx_Tx.SendByte
+        txBuf(0) = UsbCommand.sendByte
         txBuf(1) = devAddr * 2
 
         MessageBox.Show("Modified Buffer")
@@ -402,7 +402,7 @@ Public Class PMBus_Transport
         Loop
         mUsbHidInUse = True
 
-        txBuf(0) = Usb_Rx_Tx.WriteByte
+        txBuf(0) = UsbCommand.writeByte
         txBuf(1) = devAddr * 2
         txBuf(2) = regAddr
         txBuf(3) = data
@@ -447,7 +447,7 @@ Public Class PMBus_Transport
         Loop
         mUsbHidInUse = True
 
-        txBuf(0) = Usb_Rx_Tx.WriteWord
+        txBuf(0) = UsbCommand.writeWord
         txBuf(1) = devAddr * 2
         txBuf(2) = regAddr
         ' Word writes put the low byte on the wire first, mirroring readWord.
@@ -513,7 +513,7 @@ Public Class PMBus_Transport
             'The target supports up to 32 data bytes.
             '-------------------------------------------------------------
             'Send Lenght followed by data
-            txBuf(0) = Usb_Rx_Tx.WriteBlock
+            txBuf(0) = UsbCommand.blockWrite
             txBuf(1) = devAddr * 2
             txBuf(2) = regAddr
             ' CByte cannot overflow here, since this branch only runs for len of 32 or less.
@@ -739,7 +739,7 @@ Public Class PMBus_Transport
 
         ' Writes the word low byte first, then gives the read address for the repeated start.
         ' The reply word comes back low byte at index 2 and high byte at index 3.
-        txBuf(0) = Usb_Rx_Tx.ProcessCall
+        txBuf(0) = UsbCommand.processCall
         txBuf(1) = devAddr * 2
         txBuf(2) = regAddr
         txBuf(3) = dataLo
@@ -796,7 +796,7 @@ Public Class PMBus_Transport
         Loop
         mUsbHidInUse = True
 
-        txBuf(0) = Usb_Rx_Tx.BlockWriteBlockReadProcessCall
+        txBuf(0) = UsbCommand.blockReadProcessCall
         txBuf(1) = devAddr * 2
         txBuf(2) = regAddr
         txBuf(3) = CByte(byteCount)
@@ -845,7 +845,7 @@ Public Class PMBus_Transport
         If mDeviceAttached = False Then Return Status.deviceNotFound
 
         Dim txBuf(64) As Byte
-        txBuf(0) = Usb_Rx_Tx.Set_Pecg    'PEC
+        txBuf(0) = UsbCommand.enablePec    'PEC
         If enabled = True Then
             txBuf(1) = &H1
         Else
@@ -893,7 +893,7 @@ Public Class PMBus_Transport
         Loop
         mUsbHidInUse = True
 
-        txBuf(0) = Usb_Rx_Tx.GroupCommand
+        txBuf(0) = UsbCommand.groupCommand
         txBuf(1) = devAddr * 2
         txBuf(2) = regAddr
         ' byteCount has already been limited to 1 to 32, so it fits the byte.
@@ -946,7 +946,7 @@ Public Class PMBus_Transport
         Loop
         mUsbHidInUse = True
 
-        txBuf(0) = Usb_Rx_Tx.Get_Control
+        txBuf(0) = UsbCommand.pollPmbusSignalLines
         If Not sendAndReceive(txBuf) Then
             mUsbHidInUse = False
             Return True
@@ -976,7 +976,7 @@ Public Class PMBus_Transport
         Loop
         mUsbHidInUse = True
 
-        txBuf(0) = Usb_Rx_Tx.Get_Control
+        txBuf(0) = UsbCommand.pollPmbusSignalLines
         If Not sendAndReceive(txBuf) Then
             mUsbHidInUse = False
             Return True
@@ -1008,7 +1008,7 @@ Public Class PMBus_Transport
         Loop
         mUsbHidInUse = True
 
-        txBuf(0) = Usb_Rx_Tx.Get_Control
+        txBuf(0) = UsbCommand.pollPmbusSignalLines
         If Not sendAndReceive(txBuf) Then
             mUsbHidInUse = False
             Return True
@@ -1043,7 +1043,7 @@ Public Class PMBus_Transport
         mUsbHidInUse = True
 
         'Construct Request 
-        txBuf(0) = Usb_Rx_Tx.Set_Control
+        txBuf(0) = UsbCommand.setControl
         txBuf(1) = &H0
         For i As Integer = 0 To 5
             If (lineMask And (i ^ 2 <> 0 <> False)) Then
@@ -1077,7 +1077,7 @@ Public Class PMBus_Transport
 
 
         'Construct Request 
-        txBuf(0) = Usb_Rx_Tx.Get_Control
+        txBuf(0) = UsbCommand.pollPmbusSignalLines
         If Not sendAndReceive(txBuf) Then
             mUsbHidInUse = False
             Return Status.driverError
@@ -1109,7 +1109,7 @@ Public Class PMBus_Transport
         mUsbHidInUse = True
 
         'Construct Request 
-        txBuf(0) = Usb_Rx_Tx.Set_Wp  'Write protect
+        txBuf(0) = UsbCommand.setWriteProtect  'Write protect
         If level = LogicLevel.high Then
             txBuf(1) = &H1
         Else
@@ -1713,7 +1713,7 @@ Public Class PMBus_Transport
         mUsbHidInUse = True
 
         'Construct Request 
-        txBuf(0) = Usb_Rx_Tx.Get_Control
+        txBuf(0) = UsbCommand.pollPmbusSignalLines
         If Not sendAndReceive(txBuf) Then
             mUsbHidInUse = False
             Return Status.driverError
@@ -1746,7 +1746,7 @@ Public Class PMBus_Transport
         mUsbHidInUse = True
 
         'Construct Request 
-        txBuf(0) = Usb_Rx_Tx.Set_Reset
+        txBuf(0) = UsbCommand.setReset
         If level = LogicLevel.high Then
             txBuf(1) = &H1
         Else
