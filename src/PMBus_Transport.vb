@@ -247,7 +247,7 @@ Public Class PMBus_Transport
                         Return Status.invalidLength
                     End If
 
-                    For indx As Integer = 0 To len
+                    For indx As Integer = 0 To len - 1
                         data(indx) = rxBuffer(indx + 3)
                     Next indx
                     mUsbHidInUse = False
@@ -359,6 +359,7 @@ Public Class PMBus_Transport
 
         txBuf(0) = UsbCommand.sendByte
         txBuf(1) = devAddr * 2
+        txBuf(2) = data
 
         MessageBox.Show("Modified Buffer")
 
@@ -518,7 +519,7 @@ Public Class PMBus_Transport
             txBuf(2) = regAddr
             ' CByte cannot overflow here, since this branch only runs for len of 32 or less.
             txBuf(3) = CByte(len)
-            For indx As Integer = 0 To len
+            For indx As Integer = 0 To len - 1
                 txBuf(indx + 4) = data(indx)
             Next indx
 
@@ -804,7 +805,7 @@ Public Class PMBus_Transport
         ' starts at index 5, not at 4 as in writeBlock.
         txBuf(4) = devAddr * 2 + 1
 
-        For i = 0 To byteCount
+        For i = 0 To byteCount - 1
             txBuf(i + 5) = data(i)
         Next i
 
@@ -818,7 +819,8 @@ Public Class PMBus_Transport
             If rxBuffer(1) = Status.success Then
                 ' The copy length comes from the count byte the device returned in
                 ' rxBuffer(2). The caller must size inData for it.
-                For j = 0 To rxBuffer(2)
+                inByteCount = rxBuffer(2)
+                For j = 0 To rxBuffer(2) - 1
                     inData(j) = rxBuffer(j + 3)
                 Next j
                 mUsbHidInUse = False
@@ -907,7 +909,7 @@ Public Class PMBus_Transport
             txBuf(4) = &H0
         End If
 
-        For i As Integer = 0 To byteCount
+        For i As Integer = 0 To byteCount - 1
             txBuf(i + 5) = data(i)
         Next
 
@@ -985,7 +987,7 @@ Public Class PMBus_Transport
         'If response code does not match request return False
         'Could be bad connection, bad code.
         If rxBuffer(0) = &H8F Then
-            If (rxBuffer(1) And lineNum ^ 2) Then
+            If (rxBuffer(1) And 2 ^ lineNum) Then
                 level = LogicLevel.high
             Else
                 level = LogicLevel.low
@@ -1046,9 +1048,9 @@ Public Class PMBus_Transport
         txBuf(0) = UsbCommand.setControl
         txBuf(1) = &H0
         For i As Integer = 0 To 5
-            If (lineMask And (i ^ 2 <> 0 <> False)) Then
-                If (levelMask And (i ^ 2 <> 0 <> False)) Then
-                    txBuf(1) = txBuf(1) Or (i ^ 2)
+            If (lineMask And 2 ^ i) Then
+                If (levelMask And 2 ^ i) Then
+                    txBuf(1) = txBuf(1) Or (2 ^ i)
                 End If
             End If
         Next
@@ -1062,7 +1064,7 @@ Public Class PMBus_Transport
             Return Status.invalidResponse
         End If
         mUsbHidInUse = False
-        Return Status.driverError
+        Return Status.success
     End Function
 
     Function getWriteProtect(ByRef level As LogicLevel) As Status Implements IPMBusTransport.getWriteProtect
@@ -1205,8 +1207,8 @@ Public Class PMBus_Transport
         Dim indx_buf As Integer
 
         'Send data to the IIc interface. 
-        ' The maximum data length is 59 bytes. So break up the data in blocks of 59 bytes. 
-        ' This is done by using the indx-buf variable at it's maximum value of 59,
+        ' The maximum data length is 60 bytes. So break up the data in blocks of 60 bytes. 
+        ' This is done by sending when the indx-buf variable is at it's maximum value of 59,
         ' then resetting to zero and starting again.
         Dim buf(64) As Byte
 
@@ -1216,7 +1218,7 @@ Public Class PMBus_Transport
         For i = 0 To NumBytes - 1
             buf(indx_buf) = data(i)
             If (indx_buf = 59) Then
-                WriteIICData = StatusStr(i2cWrite(IICAddr, RegAddr, indx_buf, buf))    'IIC Block write
+                WriteIICData = StatusStr(i2cWrite(IICAddr, RegAddr, indx_buf + 1, buf))    'IIC Block write
                 indx_buf = 0
             Else
                 indx_buf = indx_buf + 1
@@ -1315,7 +1317,7 @@ Public Class PMBus_Transport
 
         TotalBytes = NumBytes
         ' The block count is recomputed from the total each pass. For 130 bytes the reads are
-        ' 62, 62 and 6, after which 130 \ 186 = 0 ends the loop. The string returned is the
+        ' 62, 62 and 6, after which 129 \ 186 = 0 ends the loop. The string returned is the
         ' status of the last read only.
         blocknum = NumBytes \ 62
         If (blocknum < 1) Then blocknum = 1
@@ -1334,7 +1336,7 @@ Public Class PMBus_Transport
             Next
 
             NumBytes = TotalBytes - (62 * BlockCount)
-            blocknum = TotalBytes \ (62 * BlockCount)
+            blocknum = (TotalBytes - 1) \ (62 * BlockCount)
 
         Loop
 
@@ -1783,6 +1785,8 @@ Public Class PMBus_Transport
                 str = "General Failure"
             Case Status.invalidAddress
                 str = "Invalid Address"
+            Case Status.invalidRegister
+                str = "Invalid Register"
             Case Status.invalidLength
                 str = "Invalid Data Length"
             Case Status.invalidResponse
@@ -1793,7 +1797,6 @@ Public Class PMBus_Transport
                 str = "Device Not Found"
             Case Status.unsupportedFeature
                 str = "Unsupported Feature"
-            ' invalidRegister has no case of its own above and lands here as "Unknown Code".
             Case Else
                 str = "Unknown Code"
         End Select
