@@ -265,7 +265,7 @@ Public Class PMBus_Transport
             ' Command 1 - Flie Read CNTRL (1byte)
             transmitBuffer(0) = UsbCommand.blockRead96
             transmitBuffer(1) = devAddr * 2
-            transmitBuffer(2) = 2
+            transmitBuffer(2) = regAddr
             transmitBuffer(3) = devAddr * 2 + 1
             ' Segment index for the first half. The adapter echoes it in rxBuffer(2), and the
             ' checks below refuse any reply whose echo differs.
@@ -304,7 +304,7 @@ Public Class PMBus_Transport
             dataRxDone = False
             transmitBuffer(0) = UsbCommand.blockRead96
             transmitBuffer(1) = devAddr * 2
-            transmitBuffer(2) = 2
+            transmitBuffer(2) = regAddr
             transmitBuffer(3) = devAddr * 2 + 1
             transmitBuffer(4) = 2
             If Not sendAndReceive(transmitBuffer) Then
@@ -847,6 +847,11 @@ Public Class PMBus_Transport
         If mDeviceAttached = False Then Return Status.deviceNotFound
 
         Dim txBuf(64) As Byte
+        Do While mUsbHidInUse = True
+            Thread.Sleep(0)
+        Loop
+        mUsbHidInUse = True
+
         txBuf(0) = UsbCommand.enablePec    'PEC
         If enabled = True Then
             txBuf(1) = &H1
@@ -1213,12 +1218,13 @@ Public Class PMBus_Transport
         Dim buf(64) As Byte
 
         indx_buf = 0
-        ' Each chunk is written to the same RegAddr. The returned string reflects only the
+        ' Each chunk is written where the last one ended. The returned string reflects only the
         ' last write made, and with NumBytes of 0 no write is made and the result is Nothing.
         For i = 0 To NumBytes - 1
             buf(indx_buf) = data(i)
             If (indx_buf = 59) Then
                 WriteIICData = StatusStr(i2cWrite(IICAddr, RegAddr, indx_buf + 1, buf))    'IIC Block write
+                RegAddr = (RegAddr + 60) And &HFF
                 indx_buf = 0
             Else
                 indx_buf = indx_buf + 1
@@ -1328,6 +1334,7 @@ Public Class PMBus_Transport
             BlockCount = BlockCount + 1
             If (NumBytes >= 62) Then NumBytes = 62
             ReadIICData = StatusStr(i2cRead(IICAddr, RegAddr, NumBytes, buf))
+            RegAddr = (RegAddr + NumBytes) And &HFF
 
             'Update the data array from the buf array
             For i = 0 To NumBytes - 1

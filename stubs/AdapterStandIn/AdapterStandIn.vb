@@ -1,8 +1,10 @@
 ' STAND-IN: this program stands in for the USB HID PMBus adapter and the targets on its bus,
 ' which this machine lacks. It is written from the requests that PMBus_Transport builds (see
-' shared/adapter-protocol.md) and holds the plain model described there; it is not the
-' adapter's firmware. It serves one pseudo-terminal whose slave path it prints as its first
-' line: set PMBUS_HID_DEVICE to that path. Each request is 65 bytes (report ID, then the
+' shared/adapter-protocol.md) and holds the plain model described there, save that i2cWrite
+' and i2cRead address a 256-byte memory per target, counting up through a transfer and
+' erased to &HFF, where the register byte is the start address; it is not the adapter's
+' firmware. It serves one pseudo-terminal whose slave path it prints as its first line: set
+' PMBUS_HID_DEVICE to that path. Each request is 65 bytes (report ID, then the
 ' report); each answer is one 64-byte report. Targets sit at the 7-bit addresses given on the
 ' command line in hex (58 and 50 when none are given).
 Module AdapterStandIn
@@ -25,7 +27,7 @@ Module AdapterStandIn
     Private Class Target
         ' Each register holds the bytes last written to it; an unwritten one reads as zeros.
         Public Registers As New Dictionary(Of Byte, Byte())
-        Public Streams As New Dictionary(Of Byte, Queue(Of Byte))
+        Public Memory(255) As Byte
         Public Eeprom(65535) As Byte
         Public SentByte As Byte
 
@@ -33,16 +35,14 @@ Module AdapterStandIn
             For i As Integer = 0 To Eeprom.Length - 1
                 Eeprom(i) = &HFF
             Next
+            For i As Integer = 0 To Memory.Length - 1
+                Memory(i) = &HFF
+            Next
         End Sub
 
         Function Register(ByVal reg As Byte) As Byte()
             If Not Registers.ContainsKey(reg) Then Return New Byte() {}
             Return Registers(reg)
-        End Function
-
-        Function Stream(ByVal reg As Byte) As Queue(Of Byte)
-            If Not Streams.ContainsKey(reg) Then Streams(reg) = New Queue(Of Byte)
-            Return Streams(reg)
         End Function
     End Class
 
@@ -169,14 +169,13 @@ Module AdapterStandIn
                 Next
             Case 20
                 If r(3) < 1 Or r(3) > 60 Then Return False
-                For Each b As Byte In Slice(r, 4, r(3))
-                    t.Stream(reg).Enqueue(b)
+                For i As Integer = 0 To r(3) - 1
+                    t.Memory((reg + i) And &HFF) = r(i + 4)
                 Next
             Case 21
                 If r(4) < 1 Or r(4) > 62 Then Return False
-                Dim queue As Queue(Of Byte) = t.Stream(reg)
                 For i As Integer = 0 To r(4) - 1
-                    answer(i + 2) = If(queue.Count > 0, queue.Dequeue(), CByte(&HFF))
+                    answer(i + 2) = t.Memory((reg + i) And &HFF)
                 Next
             Case 52
                 If r(4) < 1 Or r(4) > 59 Then Return False

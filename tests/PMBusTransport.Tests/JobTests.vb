@@ -76,8 +76,8 @@ Public Class JobTests
     Public Sub WriteBlockOf194BytesThenReadBlock96()
         Dim written As Byte() = Bytes(194, 0)
         Dim read(95) As Byte
-        Assert.Equal(Status.success, t.writeBlock(&H58, 2, 194, written))
-        Assert.Equal(Status.success, t.readBlock(&H58, 2, 96, read, True))
+        Assert.Equal(Status.success, t.writeBlock(&H58, &H34, 194, written))
+        Assert.Equal(Status.success, t.readBlock(&H58, &H34, 96, read, True))
         Assert.Equal(written.Take(96), read)
     End Sub
 
