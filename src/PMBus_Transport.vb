@@ -2,7 +2,7 @@ Imports System.Threading
 
 ''' <summary>
 ''' USB HID transport. Each request puts a command code in byte 0 and sends one 64-byte report.
-''' The reply carries an answer code in byte 0 and a status in byte 1. For the literal codes
+''' The reply carries an answer code in byte 0 and a status in byte 1. For the codes
 ''' used here, the answer code is the request code with bit 7 set, for example &amp;H14 becomes
 ''' &amp;H94 and &amp;H35 becomes &amp;HB5.
 ''' </summary>
@@ -85,7 +85,7 @@ Public Class PMBus_Transport
             Return Status.driverError
         End If
 
-        If rxBuffer(0) = &H82 Then
+        If rxBuffer(0) = UsbCommand.receiveByteResponse Then
             'PMBus Receive Byte
             If rxBuffer(1) = Status.success Then
                 data = rxBuffer(2)
@@ -134,7 +134,7 @@ Public Class PMBus_Transport
             Return Status.driverError
         End If
 
-        If rxBuffer(0) = &H85 Then
+        If rxBuffer(0) = UsbCommand.readByteResponse Then
             'PMBus Read Byte
             If rxBuffer(1) = Status.success Then
                 data = rxBuffer(2)
@@ -181,7 +181,7 @@ Public Class PMBus_Transport
             Return Status.driverError
         End If
 
-        If rxBuffer(0) = &H86 Then
+        If rxBuffer(0) = UsbCommand.readWordResponse Then
             'PMBus Read Word
             If rxBuffer(1) = Status.success Then
                 ' The word arrives low byte first. With rxBuffer(2) = &H34 and rxBuffer(3) =
@@ -235,7 +235,7 @@ Public Class PMBus_Transport
                 Return Status.driverError
             End If
 
-            If rxBuffer(0) = &H89 Then
+            If rxBuffer(0) = UsbCommand.blockReadResponse Then
                 'PMBus Read Block
                 If rxBuffer(1) = Status.success Then
                     ' The reply holds the byte count at index 2 and the payload from index 3.
@@ -276,7 +276,7 @@ Public Class PMBus_Transport
                 Return Status.driverError
             End If
 
-            If rxBuffer(0) <> &H93 Then
+            If rxBuffer(0) <> UsbCommand.blockRead96Response Then
                 mUsbHidInUse = False
                 Return Status.driverError
             End If
@@ -312,7 +312,7 @@ Public Class PMBus_Transport
                 Return Status.driverError
             End If
 
-            If rxBuffer(0) <> &H93 Then
+            If rxBuffer(0) <> UsbCommand.blockRead96Response Then
                 mUsbHidInUse = False
                 Return Status.driverError
             End If
@@ -368,7 +368,7 @@ Public Class PMBus_Transport
             Return Status.driverError
         End If
 
-        If rxBuffer(0) = &H81 Then
+        If rxBuffer(0) = UsbCommand.sendByteResponse Then
             'PMBus Receive Byte
             If rxBuffer(1) = Status.success Then
                 mUsbHidInUse = False
@@ -413,7 +413,7 @@ Public Class PMBus_Transport
             Return Status.driverError
         End If
 
-        If rxBuffer(0) = &H83 Then
+        If rxBuffer(0) = UsbCommand.writeByteResponse Then
             'PMBus Receive Byte
             If rxBuffer(1) = Status.success Then
                 mUsbHidInUse = False
@@ -460,7 +460,7 @@ Public Class PMBus_Transport
             Return Status.driverError
         End If
 
-        If rxBuffer(0) = &H84 Then
+        If rxBuffer(0) = UsbCommand.writeWordResponse Then
             'PMBus Receive Byte
             If rxBuffer(1) = Status.success Then
                 mUsbHidInUse = False
@@ -528,7 +528,7 @@ Public Class PMBus_Transport
                 Return Status.driverError
             End If
 
-            If rxBuffer(0) = &H88 Then
+            If rxBuffer(0) = UsbCommand.blockWriteResponse Then
                 'PMBus Receive Block
                 If rxBuffer(1) = Status.success Then
                     mUsbHidInUse = False
@@ -549,7 +549,7 @@ Public Class PMBus_Transport
             '-------------------------------------------------------------
             ' PART 1
             '-------------------------------------------------------------
-            txbuf_max(0) = &H12
+            txbuf_max(0) = UsbCommand.blockWrite96
             txbuf_max(1) = devAddr * 2
             txbuf_max(2) = regAddr
             ' Byte 3 carries the segment number, 1 to 4, and the payload starts at byte 4. A
@@ -566,7 +566,7 @@ Public Class PMBus_Transport
             End If
 
             strHex = ""
-            If (rxBuffer(0) <> &H92) Or (rxBuffer(1) = Status.generalFailure) Then
+            If (rxBuffer(0) <> UsbCommand.blockWrite96Response) Or (rxBuffer(1) = Status.generalFailure) Then
                 strErr = "Segment 1, buf: "
                 For i As Integer = 0 To 63
                     strHex = Format("{0:X}", Hex(txbuf_max(i)))
@@ -592,7 +592,7 @@ Public Class PMBus_Transport
             '-------------------------------------------------------
             ' PART 2 
             '-------------------------------------------------------
-            txbuf_max(0) = &H12
+            txbuf_max(0) = UsbCommand.blockWrite96
             txbuf_max(1) = devAddr * 2
             txbuf_max(2) = regAddr
             txbuf_max(3) = 2
@@ -606,7 +606,7 @@ Public Class PMBus_Transport
                 Return Status.driverError
             End If
 
-            If (rxBuffer(0) <> &H92) Or (rxBuffer(1) = Status.generalFailure) Then
+            If (rxBuffer(0) <> UsbCommand.blockWrite96Response) Or (rxBuffer(1) = Status.generalFailure) Then
                 strErr = "Segment 2, buf: "
                 For i As Integer = 0 To 63
                     strHex = Format("{0:X}", Hex(txbuf_max(i)))
@@ -632,7 +632,7 @@ Public Class PMBus_Transport
             '-------------------------------------------------------
             ' PART 3 
             '-------------------------------------------------------
-            txbuf_max(0) = &H12
+            txbuf_max(0) = UsbCommand.blockWrite96
             txbuf_max(1) = devAddr * 2
             txbuf_max(2) = regAddr
             txbuf_max(3) = 3
@@ -645,7 +645,7 @@ Public Class PMBus_Transport
                 Return Status.driverError
             End If
 
-            If (rxBuffer(0) <> &H92) Or (rxBuffer(1) = Status.generalFailure) Then
+            If (rxBuffer(0) <> UsbCommand.blockWrite96Response) Or (rxBuffer(1) = Status.generalFailure) Then
                 strErr = "Segment 3, buf: "
                 For i As Integer = 0 To 63
                     strHex = Format("{0:X}", Hex(txbuf_max(i)))
@@ -671,7 +671,7 @@ Public Class PMBus_Transport
             '-------------------------------------------------------
             ' PART 4 (needs at least 50 bytes of data.)
             '-------------------------------------------------------
-            txbuf_max(0) = &H12
+            txbuf_max(0) = UsbCommand.blockWrite96
             txbuf_max(1) = devAddr * 2
             txbuf_max(2) = regAddr
             txbuf_max(3) = 4
@@ -687,7 +687,7 @@ Public Class PMBus_Transport
             ' Only the fourth segment requires an explicit success status. On success the busy
             ' flag stays set through the 30 ms sleep, so no other transaction can start until
             ' it ends.
-            If rxBuffer(0) = &H92 And rxBuffer(1) = Status.success Then
+            If rxBuffer(0) = UsbCommand.blockWrite96Response And rxBuffer(1) = Status.success Then
                 Thread.Sleep(30)
                 mUsbHidInUse = False
                 Return Status.success
@@ -752,7 +752,7 @@ Public Class PMBus_Transport
             Return Status.driverError
         End If
 
-        If rxBuffer(0) = &H87 Then
+        If rxBuffer(0) = UsbCommand.processCallResponse Then
             'PMBus Receive Byte
             If rxBuffer(1) = Status.success Then
                 inDataLo = rxBuffer(2)
@@ -814,7 +814,7 @@ Public Class PMBus_Transport
             Return Status.driverError
         End If
 
-        If rxBuffer(0) = &H8A Then
+        If rxBuffer(0) = UsbCommand.blockReadProcessCallResponse Then
             'PMBus Receive Byte
             If rxBuffer(1) = Status.success Then
                 ' The copy length comes from the count byte the device returned in
@@ -866,7 +866,7 @@ Public Class PMBus_Transport
 
         ' Only the status byte is checked here, not the answer code. mPecEnabled changes only
         ' on success, so pecEnabled() reports the last setting the adapter accepted.
-        If rxBuffer(1) = &H0 Then
+        If rxBuffer(1) = Status.success Then
             mPecEnabled = enabled
             mUsbHidInUse = False
             Return Status.success
@@ -923,7 +923,7 @@ Public Class PMBus_Transport
             Return Status.driverError
         End If
 
-        If rxBuffer(0) = &H8B Then
+        If rxBuffer(0) = UsbCommand.groupCommandResponse Then
             'PMBus Receive Byte
             If rxBuffer(1) = Status.success Then
                 mUsbHidInUse = False
@@ -959,7 +959,7 @@ Public Class PMBus_Transport
             Return True
         End If
 
-        If rxBuffer(0) = &H8F Then
+        If rxBuffer(0) = UsbCommand.pollPmbusSignalLinesResponse Then
             If (rxBuffer(1) And &H20) Then
                 level = LogicLevel.high
             Else
@@ -991,7 +991,7 @@ Public Class PMBus_Transport
 
         'If response code does not match request return False
         'Could be bad connection, bad code.
-        If rxBuffer(0) = &H8F Then
+        If rxBuffer(0) = UsbCommand.pollPmbusSignalLinesResponse Then
             If (rxBuffer(1) And 2 ^ lineNum) Then
                 level = LogicLevel.high
             Else
@@ -1023,7 +1023,7 @@ Public Class PMBus_Transport
 
         'If response code does not match request return False
         'Could be bad connection, bad code.
-        If rxBuffer(0) = &H8F Then
+        If rxBuffer(0) = UsbCommand.pollPmbusSignalLinesResponse Then
             ' Only the low five bits of rxBuffer(1) are kept. For example, &HB5 becomes &H15.
             levelMask = CByte(rxBuffer(1) And 31)
             mUsbHidInUse = False
@@ -1064,7 +1064,7 @@ Public Class PMBus_Transport
             mUsbHidInUse = False
             Return Status.driverError
         End If
-        If rxBuffer(0) <> &H8C Then
+        If rxBuffer(0) <> UsbCommand.setControlResponse Then
             mUsbHidInUse = False
             Return Status.invalidResponse
         End If
@@ -1089,7 +1089,7 @@ Public Class PMBus_Transport
             mUsbHidInUse = False
             Return Status.driverError
         End If
-        If rxBuffer(0) = &H8F Then
+        If rxBuffer(0) = UsbCommand.pollPmbusSignalLinesResponse Then
             ' Write-protect state is bit &H80 of the same Get_Control reply byte that holds
             ' the alert and control-line bits.
             If rxBuffer(1) And &H80 Then
@@ -1128,12 +1128,12 @@ Public Class PMBus_Transport
             mUsbHidInUse = False
             Return Status.driverError
         End If
-        If rxBuffer(0) <> &H8E Then
+        If rxBuffer(0) <> UsbCommand.setWriteProtectResponse Then
             mUsbHidInUse = False
             Return Status.driverError
         End If
         ' Any status other than 0 is reported as generalFailure, whatever its value.
-        If rxBuffer(1) = 0 Then
+        If rxBuffer(1) = Status.success Then
             mUsbHidInUse = False
             Return Status.success
         End If
@@ -1429,7 +1429,7 @@ Public Class PMBus_Transport
         mUsbHidInUse = True
 
         'Load the packet data
-        txBuf(0) = &H14
+        txBuf(0) = UsbCommand.i2cWrite
         txBuf(1) = devAddr * 2
         txBuf(2) = RegAddr
         txBuf(3) = CByte(dataLen)
@@ -1442,7 +1442,7 @@ Public Class PMBus_Transport
             Return Status.driverError
         End If
 
-        If rxBuffer(0) <> &H94 Then
+        If rxBuffer(0) <> UsbCommand.i2cWriteResponse Then
             mUsbHidInUse = False
             Return Status.driverError
         End If
@@ -1487,7 +1487,7 @@ Public Class PMBus_Transport
         mUsbHidInUse = True
 
         'Load the packet data
-        txBuf(0) = &H34
+        txBuf(0) = UsbCommand.i2cEEPROMWrite
         txBuf(1) = devAddr * 2
         txBuf(2) = RegAddr1
         txBuf(3) = RegAddr2
@@ -1501,7 +1501,7 @@ Public Class PMBus_Transport
             Return Status.driverError
         End If
 
-        If rxBuffer(0) <> &HB4 Then
+        If rxBuffer(0) <> UsbCommand.i2cEEPROMWriteResponse Then
             mUsbHidInUse = False
             Return Status.driverError
         End If
@@ -1540,7 +1540,7 @@ Public Class PMBus_Transport
         mUsbHidInUse = True
 
         'Load the packet data
-        txBuf(0) = &H15
+        txBuf(0) = UsbCommand.i2cRead
         txBuf(1) = devAddr * 2
         txBuf(2) = RegAddr
         txBuf(3) = devAddr * 2 + 1
@@ -1553,7 +1553,7 @@ Public Class PMBus_Transport
             Return Status.driverError
         End If
 
-        If rxBuffer(0) <> &H95 Then
+        If rxBuffer(0) <> UsbCommand.i2cReadResponse Then
             mUsbHidInUse = False
             Return Status.driverError
         End If
@@ -1597,7 +1597,7 @@ Public Class PMBus_Transport
         mUsbHidInUse = True
 
         'Load the packet data
-        txBuf(0) = &H35
+        txBuf(0) = UsbCommand.i2cEEPROMRead
         txBuf(1) = devAddr * 2
         txBuf(2) = RegAddr1
         txBuf(3) = RegAddr2
@@ -1609,7 +1609,7 @@ Public Class PMBus_Transport
             Return Status.driverError
         End If
 
-        If rxBuffer(0) <> &HB5 Then
+        If rxBuffer(0) <> UsbCommand.i2cEEPROMReadResponse Then
             mUsbHidInUse = False
             Return Status.driverError
         End If
@@ -1637,7 +1637,7 @@ Public Class PMBus_Transport
         mUsbHidInUse = True
 
         'Construct Request 
-        txBuf(0) = &H16
+        txBuf(0) = UsbCommand.gpioReadWrite
         ' Byte 1 selects the operation on command &H16: 0 sets the lines to mask and 1 reads
         ' them back, as in gpioGet.
         txBuf(1) = &H0
@@ -1649,7 +1649,7 @@ Public Class PMBus_Transport
             Return Status.driverError
         End If
 
-        If rxBuffer(0) <> &H96 Then
+        If rxBuffer(0) <> UsbCommand.gpioReadWriteResponse Then
             mUsbHidInUse = False
             Return Status.driverError
         End If
@@ -1679,7 +1679,7 @@ Public Class PMBus_Transport
         mask = &HFF
 
         'Construct Request 
-        txBuf(0) = &H16
+        txBuf(0) = UsbCommand.gpioReadWrite
         txBuf(1) = &H1
 
         If Not sendAndReceive(txBuf) Then
@@ -1687,7 +1687,7 @@ Public Class PMBus_Transport
             Return Status.driverError
         End If
 
-        If rxBuffer(0) <> &H96 Then
+        If rxBuffer(0) <> UsbCommand.gpioReadWriteResponse Then
             mUsbHidInUse = False
             Return Status.driverError
         End If
@@ -1727,7 +1727,7 @@ Public Class PMBus_Transport
             mUsbHidInUse = False
             Return Status.driverError
         End If
-        If rxBuffer(0) = &H8F Then
+        If rxBuffer(0) = UsbCommand.pollPmbusSignalLinesResponse Then
             ' Reset is read from rxBuffer(3), not rxBuffer(1), and the sense is inverted: bit
             ' &H40 set means the line is low.
             If rxBuffer(3) And &H40 Then
@@ -1767,7 +1767,7 @@ Public Class PMBus_Transport
             mUsbHidInUse = False
             Return Status.driverError
         End If
-        If rxBuffer(0) <> &H8D Then
+        If rxBuffer(0) <> UsbCommand.setResetResponse Then
             mUsbHidInUse = False
             Return Status.driverError
         End If
