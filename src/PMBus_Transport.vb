@@ -1190,13 +1190,10 @@ Public Class PMBus_Transport
     ''' </summary>
     Function ResetPulse() As String Implements IPMBusTransport.ResetPulse
 
-        Dim devaddr As Byte = &H20
-        Dim dataHi As Byte = &H0
-
-        ResetPulse = StatusStr(gpioSet(devaddr))
+        ResetPulse = StatusStr(gpioSet(&H20))
         waitTimer(0.2)
 
-        ResetPulse = StatusStr(gpioSet(dataHi))
+        ResetPulse = StatusStr(gpioSet(&H0))
         waitTimer(0.2)
 
         If gpioSet(&HFF) <> Status.success Then
@@ -1338,7 +1335,7 @@ Public Class PMBus_Transport
 
             'Update the data array from the buf array
             For i = 0 To NumBytes - 1
-                data(indx) = CType(buf(i), Byte)
+                data(indx) = buf(i)
                 indx = indx + 1
             Next
 
@@ -1388,7 +1385,7 @@ Public Class PMBus_Transport
 
             'Update the data array from the buf array
             For j As Integer = 0 To i - 1
-                data(BytesRead + j) = CType(buf(j), Byte)
+                data(BytesRead + j) = buf(j)
             Next
 
             'Modified 2/23/2010
@@ -1847,7 +1844,7 @@ Public Class PMBus_Transport
     ''' Busy-waits on the seconds-since-midnight clock without yielding. The thread uses the CPU
     ''' for the whole wait, but the busy flag is not held.
     ''' </summary>
-    Private Function waitTimer(ByRef nSeconds As Double)
+    Private Sub waitTimer(ByVal nSeconds As Double)
         Dim start As Double
         Dim stop_timer As Double
 
@@ -1856,6 +1853,6 @@ Public Class PMBus_Transport
         Do Until DateAndTime.Timer >= stop_timer
         Loop
 
-    End Function
+    End Sub
 #End Region
 End Class
