@@ -1239,7 +1239,7 @@ Public Class PMBus_Transport
 
         Dim i As Integer
         Dim NumBytes As Integer
-        Dim BytesSent As Integer
+        Dim RegDataStart As Integer
 
         'Send data to the IIc interface in pages of 32 bytes.
         NumBytes = TotalBytes
@@ -1272,10 +1272,10 @@ Public Class PMBus_Transport
         ' RegAddr1 and RegAddr2 are treated as one 16-bit address, high byte first. For
         ' example, &H01F0 + 16 gives &H0200, so RegAddr1 becomes &H02 and RegAddr2 becomes
         ' &H00.
-        BytesSent = (CInt(RegAddr1) << 8) Or RegAddr2
-        BytesSent = BytesSent + NumBytestoPageEnd
-        RegAddr1 = (BytesSent >> 8) And &HFF
-        RegAddr2 = (BytesSent) And &HFF
+        RegDataStart = (CInt(RegAddr1) << 8) Or RegAddr2
+        RegDataStart = RegDataStart + NumBytestoPageEnd
+        RegAddr1 = (RegDataStart >> 8) And &HFF
+        RegAddr2 = (RegDataStart) And &HFF
 
 
         'Send remaining bytes.  Send on Page Boundaires
@@ -1287,10 +1287,10 @@ Public Class PMBus_Transport
             Next
             WriteIICData = StatusStr(i2cWrite(IICAddr, RegAddr1, RegAddr2, 32, buf))    'IIC Block write
 
-            BytesSent = (CInt(RegAddr1) << 8) Or RegAddr2
-            BytesSent = BytesSent + 32
-            RegAddr1 = (BytesSent >> 8) And &HFF
-            RegAddr2 = (BytesSent) And &HFF
+            RegDataStart = (CInt(RegAddr1) << 8) Or RegAddr2
+            RegDataStart = RegDataStart + 32
+            RegAddr1 = (RegDataStart >> 8) And &HFF
+            RegAddr2 = (RegDataStart) And &HFF
             NumBytes = NumBytes - 32
         Loop
 
