@@ -1,4 +1,4 @@
-''' <summary>The error paths that the jobs rest on, grouped by the status they answer.</summary>
+''' <summary>The error paths that the calls rest on, grouped by the status they answer.</summary>
 <Collection("adapter")>
 Public Class ErrorPathTests
     Private ReadOnly t As PMBus_Transport.PMBus_Transport

@@ -1,6 +1,6 @@
-''' <summary>One test a job, each through PMBus_Transport, the stand-in adapter and UsbHid.</summary>
+''' <summary>One test a call family, each through PMBus_Transport, the stand-in adapter and UsbHid.</summary>
 <Collection("adapter")>
-Public Class JobTests
+Public Class TransportTests
     Private ReadOnly t As PMBus_Transport.PMBus_Transport
 
     Sub New(ByVal standIn As StandInFixture)
